@@ -14,7 +14,7 @@ Partial Public Class ShapeFiles
 
 #Region "ESRI shapefile private functions"
 
-    Private Sub ReadShapeRecord_old(ByVal Record As Integer)
+    Private Sub ReadShapeRecord(ByVal Record As Integer)
         'This private procedure reads a record from the Shapefile.
 
         Dim RLength As Integer, IBuffer() As Byte

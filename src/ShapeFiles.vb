@@ -241,4 +241,312 @@ Partial Public Class ShapeFiles
 
 
     End Sub
+
+    Private mvarVerticeData() As Byte
+    Private mvarNoOfPoints As Integer
+    Private mvarNoOfParts As Integer
+    Private mvarReadmode As eReadMode
+    Private mvarPartXMin As Double
+    Private mvarPartXMax As Double
+    Private mvarPartYMin As Double
+    Private mvarPartYMax As Double
+    Private mvarCurrentRecord As Integer
+    Private mvarVerticeChange As Boolean
+    Private mvarTestForHole As Boolean
+    Private mvardbfDelimiter As String = "."
+    Private mvarInternationalData As Boolean
+
+    Public Sub New()
+        mvarVertices = New Vertices
+        mvarParts = New Parts
+        mvarShapeFields = New ShapeFields
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CloseStream(ShapeFile, False)
+        CloseStream(IndexFile, False)
+        CloseStream(DataFile, False)
+    End Sub
+
+    ''' <summary>
+    ''' EditMode 1 starts a new file set of ShapeType, replacing any files of those names, with
+    ''' headers only and an empty attribute table. Any other EditMode opens an existing set and
+    ''' moves to its first record.
+    ''' </summary>
+    Public Sub OpenShape(ByVal ShapeFileName As String, Optional ByVal EditMode As Short = 0, Optional ByVal ShapeType As eShapeType = eShapeType.shpNull)
+        Dim bytData(3) As Byte
+
+        mvarShapeFile = ShapeFileName
+        mvarShapeIndex = Left(ShapeFileName, Len(ShapeFileName) - 3) & "shx"
+        mvarShapeDBF = Left(ShapeFileName, Len(ShapeFileName) - 3) & "dbf"
+        mvarEditMode = EditMode
+
+        If EditMode = 1 Then
+            mvarShapeType = ShapeType
+            mvarShapeCount = 0
+            File.Create(mvarShapeFile).Close()
+            File.Create(mvarShapeIndex).Close()
+            File.Create(mvarShapeDBF).Close()
+            CalculateMBR()
+        Else
+            OpenStream(mvarShapeFile, ShapeFile, False)
+            ShapeFile.Seek(32, SeekOrigin.Begin)
+            ShapeFile.Read(bytData, 0, 4)
+            mvarShapeType = BitConverter.ToInt32(bytData, 0)
+            CloseStream(ShapeFile, False)
+            mvarShapeCount = (FileLen(mvarShapeIndex) - 100) \ 8
+            ReadDBFHeader()
+            MoveFirst()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Opens FileName read/write and shared into Stream, unless Stream is already open. With
+    ''' Create a missing file is created; an existing one is opened as it is.
+    ''' </summary>
+    Private Sub OpenStream(ByVal FileName As String, ByRef Stream As FileStream, ByVal Create As Boolean)
+        If Stream Is Nothing Then
+            Stream = File.Open(FileName, IIf(Create, FileMode.OpenOrCreate, FileMode.Open), FileAccess.ReadWrite, FileShare.ReadWrite)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' ToDisk is True when the file is about to be replaced, so it is flushed to disk first.
+    ''' </summary>
+    Private Sub CloseStream(ByRef Stream As FileStream, ByVal ToDisk As Boolean)
+        If Stream Is Nothing Then Exit Sub
+        If ToDisk Then Stream.Flush(True)
+        Stream.Close()
+        Stream = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Shape and index headers hold their file code, lengths and offsets big-endian.
+    ''' </summary>
+    Private Function BigEndianBytes(ByVal Value As Integer) As Byte()
+        BigEndianBytes = BitConverter.GetBytes(Value)
+        Array.Reverse(BigEndianBytes)
+    End Function
+
+    ''' <summary>
+    ''' Writes the 100-byte main header with the stream's length, mvarShapeType and the box held
+    ''' in mvarShapeXMin to mvarShapeMMax; a missing M range is written as 0.
+    ''' </summary>
+    Private Sub WriteShapeHeader(ByVal Stream As FileStream)
+        Dim Header(99) As Byte
+        Dim i As Integer
+        Dim Box() As Double = {mvarShapeXMin, mvarShapeYMin, mvarShapeXMax, mvarShapeYMax, mvarShapeZMin, mvarShapeZMax, _
+                               IIf(IsNumeric(mvarShapeMMin), mvarShapeMMin, 0), IIf(IsNumeric(mvarShapeMMax), mvarShapeMMax, 0)}
+
+        Buffer.BlockCopy(BigEndianBytes(9994), 0, Header, 0, 4)
+        Buffer.BlockCopy(BigEndianBytes(CInt(Math.Max(Stream.Length, 100) \ 2)), 0, Header, 24, 4)
+        Buffer.BlockCopy(BitConverter.GetBytes(1000), 0, Header, 28, 4)
+        Buffer.BlockCopy(BitConverter.GetBytes(CInt(mvarShapeType)), 0, Header, 32, 4)
+        For i = 0 To 7
+            Buffer.BlockCopy(BitConverter.GetBytes(Box(i)), 0, Header, 36 + i * 8, 8)
+        Next i
+        Stream.Seek(0, SeekOrigin.Begin)
+        Stream.Write(Header, 0, 100)
+    End Sub
+
+    ''' <summary>
+    ''' Sets the box of all non-null records, read from their headers, and writes it into the
+    ''' shape and index headers. With no such record the box is all zeros.
+    ''' </summary>
+    Private Sub CalculateMBR()
+        Dim Record As Integer
+        Dim Found As Boolean
+        Dim XMin As Double, YMin As Double, XMax As Double, YMax As Double
+        Dim ZMin As Double, ZMax As Double
+        Dim MMin As Object = DBNull.Value
+        Dim MMax As Object = DBNull.Value
+
+        For Record = 1 To mvarShapeCount
+            ReadShapeRecordHeader(Record)
+            If mvarRecordShapeType <> eShapeType.shpNull Then
+                If Not Found Then
+                    XMin = mvarShapeXMin : YMin = mvarShapeYMin : XMax = mvarShapeXMax : YMax = mvarShapeYMax
+                    ZMin = mvarShapeZMin : ZMax = mvarShapeZMax
+                    Found = True
+                End If
+                XMin = Math.Min(XMin, mvarShapeXMin) : YMin = Math.Min(YMin, mvarShapeYMin)
+                XMax = Math.Max(XMax, mvarShapeXMax) : YMax = Math.Max(YMax, mvarShapeYMax)
+                ZMin = Math.Min(ZMin, mvarShapeZMin) : ZMax = Math.Max(ZMax, mvarShapeZMax)
+                MMin = Min(MMin, mvarShapeMMin) : MMax = Max(MMax, mvarShapeMMax)
+            End If
+        Next Record
+
+        mvarShapeXMin = XMin : mvarShapeYMin = YMin : mvarShapeXMax = XMax : mvarShapeYMax = YMax
+        mvarShapeZMin = ZMin : mvarShapeZMax = ZMax : mvarShapeMMin = MMin : mvarShapeMMax = MMax
+
+        OpenStream(mvarShapeFile, ShapeFile, False)
+        OpenStream(mvarShapeIndex, IndexFile, False)
+        WriteShapeHeader(ShapeFile)
+        WriteShapeHeader(IndexFile)
+        CloseStream(ShapeFile, False)
+        CloseStream(IndexFile, False)
+    End Sub
+
+    ''' <summary>
+    ''' Reads the dBase header: lengths, language byte and the field descriptors up to the 0x0D
+    ''' that ends them.
+    ''' </summary>
+    Private Sub ReadDBFHeader()
+        Dim dbfHeader(31) As Byte
+        Dim Descriptor(31) As Byte
+        Dim FieldType As ShapeFields.eSFFieldType
+
+        mvarShapeFields = New ShapeFields
+        OpenStream(mvarShapeDBF, DataFile, False)
+        DataFile.Seek(0, SeekOrigin.Begin)
+        DataFile.Read(dbfHeader, 0, 32)
+        dbfHeaderLength = BitConverter.ToInt16(dbfHeader, 8)
+        dbfRecordlength = BitConverter.ToInt16(dbfHeader, 10)
+        mvarLanguage = dbfHeader(29)
+
+        Do While DataFile.Position + 32 <= dbfHeaderLength
+            DataFile.Read(Descriptor, 0, 32)
+            If Descriptor(0) = 13 Then Exit Do
+            Select Case Chr(Descriptor(11))
+                Case "C" : FieldType = ShapeFields.eSFFieldType.SFCChar
+                Case "N" : FieldType = ShapeFields.eSFFieldType.SFCNumber
+                Case "F" : FieldType = ShapeFields.eSFFieldType.SFCDoubleFloat
+                Case "L" : FieldType = ShapeFields.eSFFieldType.sfBoolean
+                Case "D" : FieldType = ShapeFields.eSFFieldType.SFCDateTime
+                Case "M" : FieldType = ShapeFields.eSFFieldType.SFCMemoChar
+            End Select
+            mvarShapeFields.Add(Encoding.GetEncoding(28591).GetString(Descriptor, 0, 11).Split(Chr(0))(0), FieldType, Descriptor(16), Descriptor(17))
+        Loop
+        mvarFieldCount = mvarShapeFields.Count
+        CloseStream(DataFile, False)
+    End Sub
+
+    ''' <summary>
+    ''' Appends a null shape record and its index entry, and updates both file lengths.
+    ''' </summary>
+    Private Sub AddNullShape()
+        OpenStream(mvarShapeFile, ShapeFile, False)
+        OpenStream(mvarShapeIndex, IndexFile, False)
+        mvarShapeCount = mvarShapeCount + 1
+
+        IndexFile.Seek(0, SeekOrigin.End)
+        IndexFile.Write(BigEndianBytes(CInt(ShapeFile.Length \ 2)), 0, 4)
+        IndexFile.Write(BigEndianBytes(2), 0, 4)
+        ShapeFile.Seek(0, SeekOrigin.End)
+        ShapeFile.Write(BigEndianBytes(mvarShapeCount), 0, 4)
+        ShapeFile.Write(BigEndianBytes(2), 0, 4)
+        ShapeFile.Write(BitConverter.GetBytes(eShapeType.shpNull), 0, 4)
+
+        ShapeFile.Seek(24, SeekOrigin.Begin)
+        ShapeFile.Write(BigEndianBytes(CInt(ShapeFile.Length \ 2)), 0, 4)
+        IndexFile.Seek(24, SeekOrigin.Begin)
+        IndexFile.Write(BigEndianBytes(CInt(IndexFile.Length \ 2)), 0, 4)
+        CloseStream(ShapeFile, False)
+        CloseStream(IndexFile, False)
+    End Sub
+
+    Public Sub MoveTo(ByVal Record As Integer)
+        mvarVertices.Clear()
+        mvarParts.Clear()
+        mvarCurrentRecord = Record
+        ReadShapeRecord(Record)
+    End Sub
+
+    Public Sub MoveFirst()
+        MoveTo(1)
+    End Sub
+
+    ''' <summary>
+    ''' Single-byte text, as dBase names are.
+    ''' </summary>
+    Private Function StrToByteArray(ByVal Text As String) As Byte()
+        StrToByteArray = Encoding.GetEncoding(28591).GetBytes(Text)
+    End Function
+
+    ''' <summary>
+    ''' True when (X, Y) lies on the segment from (X1, Y1) to (X2, Y2).
+    ''' </summary>
+    Private Function IsPointOnLine(ByVal X As Double, ByVal Y As Double, ByVal X1 As Double, ByVal Y1 As Double, ByVal X2 As Double, ByVal Y2 As Double) As Boolean
+        If (X - X1) * (Y2 - Y1) <> (Y - Y1) * (X2 - X1) Then Return False
+        IsPointOnLine = X >= Math.Min(X1, X2) AndAlso X <= Math.Max(X1, X2) AndAlso Y >= Math.Min(Y1, Y2) AndAlso Y <= Math.Max(Y1, Y2)
+    End Function
+
+    ''' <summary>
+    ''' The angle of the segment in radians, from the X axis.
+    ''' </summary>
+    Private Function GetVerticeAngle(ByVal X1 As Double, ByVal Y1 As Double, ByVal X2 As Double, ByVal Y2 As Double) As Double
+        GetVerticeAngle = Math.Atan2(Y2 - Y1, X2 - X1)
+    End Function
+
+    Public ReadOnly Property ShapeFields() As ShapeFields
+        Get
+            ShapeFields = mvarShapeFields
+        End Get
+    End Property
+
+    Public ReadOnly Property Vertices() As Vertices
+        Get
+            Vertices = mvarVertices
+        End Get
+    End Property
+
+    Public ReadOnly Property Parts() As Parts
+        Get
+            Parts = mvarParts
+        End Get
+    End Property
+
+    Public ReadOnly Property RecordCount() As Integer
+        Get
+            RecordCount = mvarShapeCount
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentRecord() As Integer
+        Get
+            CurrentRecord = mvarCurrentRecord
+        End Get
+    End Property
+
+    Public ReadOnly Property NoMatch() As Boolean
+        Get
+            NoMatch = mvarNoMatch
+        End Get
+    End Property
+
+    Public ReadOnly Property ShapeArea() As Object
+        Get
+            ShapeArea = mvarShapeArea
+        End Get
+    End Property
+
+    Public ReadOnly Property CentroidX() As Object
+        Get
+            CentroidX = mvarCentroidX
+        End Get
+    End Property
+
+    Public ReadOnly Property CentroidY() As Object
+        Get
+            CentroidY = mvarCentroidY
+        End Get
+    End Property
+
+    Public ReadOnly Property Perimeter() As Object
+        Get
+            Perimeter = mvarPerimeter
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' When True, AppendFieldDefs writes no leading null record.
+    ''' </summary>
+    Public Property StartEmpty() As Boolean
+        Get
+            StartEmpty = mvarStartEmpty
+        End Get
+        Set(ByVal Value As Boolean)
+            mvarStartEmpty = Value
+        End Set
+    End Property
 End Class
