@@ -341,8 +341,8 @@ Partial Public Class ShapeFiles
 
                                 Area1 = GetVerticeAngle(X1, Y1, X2, Y2)
 
-                                .CentroidX = X1 + (Cos(Area1) * Perim) - (HalfPartLine - PartLine)
-                                .CentroidY = Y1 + (Sin(Area1) * Perim) - (HalfPartLine - PartLine)
+                                .CentroidX = X1 + Cos(Area1) * (Perim - (HalfPartLine - PartLine))
+                                .CentroidY = Y1 + Sin(Area1) * (Perim - (HalfPartLine - PartLine))
 
                                 Exit For
 
@@ -472,10 +472,6 @@ Partial Public Class ShapeFiles
                 End If
 
 
-                CrosssumX = 0
-                CrosssumY = 0
-                CrossprodArea = 0
-
                 'increment this array to store Max & Min X & Y for each part
                 mvarPerimeter = 0
                 For PartNumber = 1 To mvarNoOfParts
@@ -483,6 +479,9 @@ Partial Public Class ShapeFiles
                         Perim = 0
                         PartLine = .Ends - .Begins
                         Area = 0
+                        CrosssumX = 0
+                        CrosssumY = 0
+                        CrossprodArea = 0
 
                         X1 = BitConverter.ToDouble(mvarVerticeData, Pos)
                         Y1 = BitConverter.ToDouble(mvarVerticeData, Pos + 8)
@@ -546,9 +545,9 @@ Partial Public Class ShapeFiles
                         .MBRYMax = mvarPartYMax
                         .MBRYMin = mvarPartYMin
                         .Perimeter = Perim
-                        MX1 = CrosssumX
-                        MY1 = CrosssumY
-                        MPBounds = CrossprodArea   'the cross product of the end points of the polygon is the area of the bounded enclosure of the polygon boundaries
+                        MX1 += CrosssumX
+                        MY1 += CrosssumY
+                        MPBounds += CrossprodArea   'the cross products of all the rings sum to the bounded enclosure of the polygon, holes taken off
                         .Area = CrossprodArea * 0.5 * -1.0#
                         If IsDBNull(mvarShapeArea) Then mvarShapeArea = .Area Else mvarShapeArea += .Area
 
@@ -557,7 +556,7 @@ Partial Public Class ShapeFiles
                             .CentroidX = (CrosssumX / (CrossprodArea * 3))
                             .CentroidY = (CrosssumY / (CrossprodArea * 3))
                         End If
-                        If MPBounds > 0 Then
+                        If CrossprodArea > 0 Then
                             .Direction = eDirection.ANTICLOCKWISE
                             .IsHole = True
                         Else

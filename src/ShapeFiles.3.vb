@@ -634,6 +634,8 @@ Partial Public Class ShapeFiles
         Else 'DeltaX2 = 0.0
             C1 = 0.0
         End If
+        'A horizontal edge, either way along X, gets an upright test segment
+        If DeltaY2 = 0.0# And DeltaX2 <> 0.0# Then C1 = Pi / 2
 
         'Relative zum Vorder- also nicht zum Nordlot
         If C1 <> 0 Then C1 = C1 / (Pi / 180)
