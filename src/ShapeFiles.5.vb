@@ -133,9 +133,9 @@ Partial Public Class ShapeFiles
 
             Case 19
 
-                ' IN and LIKE keep the text so the list or pattern survives. Val would stop at the
-                ' opening parenthesis or wildcard and give 0.
-                If (wsFind <> "IN") And (wsFind <> "LIKE") Then 'Seperate off the number part
+                ' IN and LIKE, and their NOT forms, keep the text so the list or pattern survives.
+                ' Val would stop at the opening parenthesis or wildcard and give 0.
+                If (wsFind <> "IN") And (wsFind <> "LIKE") And (wsFind <> "NOT IN") And (wsFind <> "NOT LIKE") Then 'Seperate off the number part
                     ' The filter value is the text after the operator. In "AREA >= 12.5", InStr
                     ' finds ">=" at 6, so Right takes 12 - (6 + 1) = 5 characters, " 12.5".
                     wbfield = Val(Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (InStr(vString, wsFind) + (Len(wsFind) - 1)))))
@@ -151,10 +151,10 @@ Partial Public Class ShapeFiles
                     'ENFORCE NUMBER DELIMTERS TO ACCOMMODATE FOR EG THE , IN 4,500 OR THE . IN 4.50 IN?
                     If InStr(wsWord, mvardbfDelimiter) > 0 Then
                         ' Val only accepts "." as the decimal point, so the whole and fractional
-                        ' parts are parsed separately. The sign comes from the first two
-                        ' characters, and the fraction is scaled by its digit count. With "," as
+                        ' parts are parsed separately. The sign comes from a leading minus, and
+                        ' the fraction is scaled by its digit count. With "," as
                         ' the delimiter, "-4,50" gives -4 + (-1 × 50 × 10^-2) = -4.5.
-                        wbvalue = Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (Math.Sign(Val(Microsoft.VisualBasic.Left(wsWord, 2))) _
+                        wbvalue = Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _
                                   * Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter))) _
                                   * 10 ^ -(Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter)))
 
@@ -260,7 +260,7 @@ Partial Public Class ShapeFiles
                         wnworksE = Val(Microsoft.VisualBasic.Right(wbfield, Microsoft.VisualBasic.Len(wbfield) - InStr(UCase(wbfield), "E")))
                         wbfield = Microsoft.VisualBasic.Left(wbfield, InStr(UCase(wbfield), "E") - 1)
                         If InStr(wbfield, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
-                            wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (Math.Sign(Val(Microsoft.VisualBasic.Left(wbfield, 2))) _
+                            wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wbfield, 1) = "-", -1, 1) _
                                     * Val(Microsoft.VisualBasic.Right(wbfield, Microsoft.VisualBasic.Len(wbfield) - InStr(wbfield, mvardbfDelimiter))) _
                                     * 10 ^ -(Microsoft.VisualBasic.Len(wbfield) - InStr(wbfield, mvardbfDelimiter)))
                         Else
@@ -269,7 +269,7 @@ Partial Public Class ShapeFiles
                         If wnworksE > 0 Then wbfield = wbfield * 10 ^ wnworksE
                     Else
                         If InStr(wbfield, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
-                            wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (Math.Sign(Val(Microsoft.VisualBasic.Left(wbfield, 2))) _
+                            wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wbfield, 1) = "-", -1, 1) _
                                       * Val(Microsoft.VisualBasic.Right(wbfield, Microsoft.VisualBasic.Len(wbfield) - InStr(wbfield, mvardbfDelimiter))) _
                                       * 10 ^ -(Microsoft.VisualBasic.Len(wbfield) - InStr(wbfield, mvardbfDelimiter)))
                         Else
@@ -281,7 +281,7 @@ Partial Public Class ShapeFiles
                         wnworksE = Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - (InStr(UCase(wsWord), "E"))))
                         wsWord = Microsoft.VisualBasic.Left(wsWord, InStr(UCase(wsWord), "E") - 1)
                         If InStr(wsWord, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
-                            wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (Math.Sign(Val(Microsoft.VisualBasic.Left(wsWord, 2))) _
+                            wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _
                                         * Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter))) _
                                         * 10 ^ -(Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter)))
                         Else
@@ -290,7 +290,7 @@ Partial Public Class ShapeFiles
                         If wnworksE > 0 Then wbvalue = CDbl(wsWord) * 10 ^ wnworksE
                     Else
                         If InStr(wsWord, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
-                            wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (Math.Sign(Val(Microsoft.VisualBasic.Left(wsWord, 2))) _
+                            wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _
                                       * Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter))) _
                                       * 10 ^ -(Microsoft.VisualBasic.Len(wsWord) - InStr(wsWord, mvardbfDelimiter)))
                         Else
@@ -302,6 +302,9 @@ Partial Public Class ShapeFiles
                 End If
 
         End Select
+
+        ' A record with no value passes no comparison; only IS NULL and NOT IS NULL test for it.
+        If IsDBNull(wbvalue) And InStr(wsFind, "IS NULL") = 0 Then GoTo proc_exit
 
         ' Each comparison puts the record value on the left, so "AREA < 10" passes a record whose
         ' AREA is below 10.

@@ -255,6 +255,7 @@ Partial Public Class ShapeFiles
     Private mvarTestForHole As Boolean
     Private mvardbfDelimiter As String = "."
     Private mvarInternationalData As Boolean
+    Private mvarFindSQL As String
 
     Public Sub New()
         mvarVertices = New Vertices
@@ -443,6 +444,46 @@ Partial Public Class ShapeFiles
         IndexFile.Write(BigEndianBytes(CInt(IndexFile.Length \ 2)), 0, 4)
         CloseStream(ShapeFile, False)
         CloseStream(IndexFile, False)
+    End Sub
+
+    ''' <summary>
+    ''' Moves to the first record whose attributes pass the condition; NoMatch tells when none
+    ''' does.
+    ''' </summary>
+    Public Sub FindFirst(ByVal SQL As String)
+        mvarFindSQL = SQL
+        mvarFindXY = False
+        FindbySQL(1)
+    End Sub
+
+    ''' <summary>
+    ''' Goes on from the record after the current one with the last FindbyXY or FindFirst.
+    ''' </summary>
+    Public Sub FindNext()
+        If mvarFindXY Then
+            FindbyCoord(mvarFindX, mvarFindY, mvarCurrentRecord + 1)
+        Else
+            FindbySQL(mvarCurrentRecord + 1)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Tests each record's row, the text after its deletion flag, against mvarFindSQL.
+    ''' </summary>
+    Private Sub FindbySQL(ByVal StartRecord As Integer)
+        Dim Record As Integer
+        Dim Row(dbfRecordlength - 1) As Byte
+
+        OpenStream(mvarShapeDBF, DataFile, False)
+        For Record = StartRecord To mvarShapeCount
+            DataFile.Seek(dbfHeaderLength + (Record - 1) * dbfRecordlength, SeekOrigin.Begin)
+            DataFile.Read(Row, 0, dbfRecordlength)
+            If ResolveSQLFromText(mvarFindSQL, Encoding.GetEncoding(28591).GetString(Row, 1, dbfRecordlength - 1)) Then Exit For
+        Next Record
+        CloseStream(DataFile, False)
+
+        mvarNoMatch = Record > mvarShapeCount
+        If Not mvarNoMatch Then MoveTo(Record)
     End Sub
 
     Public Sub MoveTo(ByVal Record As Integer)
