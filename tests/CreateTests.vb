@@ -15,10 +15,6 @@ Public Class CreateTests
         Return ShapeFileName
     End Function
 
-    Private Function BigEndian(ByVal Data() As Byte, ByVal Offset As Integer) As Integer
-        Return (CInt(Data(Offset)) << 24) Or (CInt(Data(Offset + 1)) << 16) Or (CInt(Data(Offset + 2)) << 8) Or Data(Offset + 3)
-    End Function
-
     <Fact>
     Sub NewShapeFileGetsFieldsAndLeadingNullRecord()
         Dim ShapeFileName As String = NewSet(False)

@@ -1,8 +1,4 @@
 Public Class PackTests
-    Private Function BigEndian(ByVal Data() As Byte, ByVal Offset As Integer) As Integer
-        Return (CInt(Data(Offset)) << 24) Or (CInt(Data(Offset + 1)) << 16) Or (CInt(Data(Offset + 2)) << 8) Or Data(Offset + 3)
-    End Function
-
     Private Function Names(ByVal Dbf() As Byte) As String
         Dim HeaderLength As Integer = BitConverter.ToInt16(Dbf, 8)
         Dim RecordLength As Integer = BitConverter.ToInt16(Dbf, 10)

@@ -11,6 +11,10 @@ Module TestData
         Return Path.Combine(Folder, Name & ".shp")
     End Function
 
+    Function BigEndian(ByVal Data() As Byte, ByVal Offset As Integer) As Integer
+        Return (CInt(Data(Offset)) << 24) Or (CInt(Data(Offset + 1)) << 16) Or (CInt(Data(Offset + 2)) << 8) Or Data(Offset + 3)
+    End Function
+
     Function NewFolder() As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Folder)
