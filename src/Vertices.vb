@@ -22,9 +22,9 @@ Public Class Vertices
     Private mvarReadMode As eReadMode
 
     ''' <summary>
-    ''' The seventh argument is accepted for callers that pass it and is not used.
+    ''' The seventh argument, which every caller passes, is not used.
     ''' </summary>
-    Public Function AddVertice(ByVal X As Double, ByVal Y As Double, ByVal PartNo As Integer, ByVal Measure As Double, ByVal Z As Double, ByVal PartType As crpPartType, Optional ByVal Reserved As Object = Nothing) As Vertice
+    Public Function AddVertice(ByVal X As Double, ByVal Y As Double, ByVal PartNo As Integer, ByVal Measure As Double, ByVal Z As Double, ByVal PartType As crpPartType, ByVal Reserved As Object) As Vertice
         Dim NewVertice As New Vertice
         With NewVertice
             .X_Cord = X

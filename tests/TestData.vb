@@ -3,8 +3,7 @@
 ''' </summary>
 Module TestData
     Function CopyOf(ByVal Name As String) As String
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(Folder)
+        Dim Folder As String = NewFolder()
         For Each Extension As String In {".shp", ".shx", ".dbf"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", Name & Extension), Path.Combine(Folder, Name & Extension))
         Next
