@@ -251,7 +251,7 @@ Partial Public Class ShapeFiles
                 mvarNoOfPoints = BitConverter.ToInt32(mvarVerticeData, 40)
 
                 If mvarNoOfParts = 0 Or mvarNoOfPoints = 0 Then
-                    mvarShapeType = eShapeType.shpNull
+                    mvarRecordShapeType = eShapeType.shpNull
                     Exit Sub
                 End If
 
@@ -443,7 +443,7 @@ Partial Public Class ShapeFiles
                 mvarNoOfPoints = BitConverter.ToInt32(mvarVerticeData, 40)
 
                 If mvarNoOfParts = 0 Or mvarNoOfPoints = 0 Then
-                    mvarShapeType = eShapeType.shpNull
+                    mvarRecordShapeType = eShapeType.shpNull
                     Exit Sub
                 End If
 
@@ -735,11 +735,13 @@ Partial Public Class ShapeFiles
                                 .IsHole = False
                             Else
 
-                                If Not .IsHole Then
+                                If .IsHole Then
                                     mvarShapeArea = mvarShapeArea + .Area
                                 End If
                             End If
 
+                        Else
+                            mvarShapeArea = mvarShapeArea + .Area
                         End If
 
                     End With

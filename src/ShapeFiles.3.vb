@@ -106,7 +106,7 @@ Partial Public Class ShapeFiles
                 ' Z adds a Z range as well as the M range, giving 16 words per vertex.
                 ContentLength = 40 + mvarVertices.Count * 16 + (mvarVertices.NoOfParts - 1) * 2
             Case eShapeType.shpMultiPatch
-                ContentLength = 36 + mvarVertices.Count * 16 + mvarVertices.NoOfParts * 6
+                ContentLength = 38 + mvarVertices.Count * 16 + mvarVertices.NoOfParts * 4
         End Select
         ' A type not listed returns 0.
         CalcContentLength = ContentLength
@@ -249,13 +249,13 @@ Partial Public Class ShapeFiles
             If BeginFound Then
                 Dim Temp As New Vertices
                 With mvarVertices(Count)
-                    Vertex = Temp.AddVertice(.X_Cord, .Y_Cord, .PartNo, .Measure, .Z_Cord, Vertices.crpPartType.shpTriangleStrip, Nothing)
+                    Vertex = Temp.AddVertice(.X_Cord, .Y_Cord, .PartNo, .Measure, .Z_Cord, .PartType, Nothing)
                 End With
                 Count = Count + 1
                 Do While Count <= .Count
                     With mvarVertices(Count)
                         If .PartNo <> PartNo Then Exit Do
-                        Vertex = Temp.AddVertice(.X_Cord, .Y_Cord, .PartNo, .Measure, .Z_Cord, Vertices.crpPartType.shpTriangleStrip, Nothing)
+                        Vertex = Temp.AddVertice(.X_Cord, .Y_Cord, .PartNo, .Measure, .Z_Cord, .PartType, Nothing)
                         ' Shoelace sum: x(i-1)*y(i) - x(i)*y(i-1) over the part's edges. Example:
                         ' (0,0),(1,0),(1,1),(0,1),(0,0) sums to 0 + 1 + 1 + 0 = 2, which is
                         ' anticlockwise, with an area of 1.
@@ -444,16 +444,14 @@ Partial Public Class ShapeFiles
                                     Next Vertex
                                     'One Last Check for Inside Hole
                                     If InsidePoly Mod 2 <> 0 Then
-                                        ' An odd count means the point is inside this part. The
-                                        ' first part with an odd count that is not a hole selects
-                                        ' the record, and later parts are not checked. The count
-                                        ' restarts for each part.
-                                        If Not .IsHole Then
+                                        ' The count runs on over all the parts, so a point in a
+                                        ' hole is counted by both rings. An odd count after the
+                                        ' last part means the point is inside the polygon.
+                                        If j = mvarParts.Count Then
                                             FoundShape = CurrentVertice
                                             Exit For
                                         End If
                                     End If
-                                    InsidePoly = 0
                                 End With
                             Next j
                         End With

@@ -99,6 +99,8 @@ Partial Public Class ShapeFiles
         Array.Reverse(IntBytes)
         'This value, times two, but excluding the 8 bytes from the header, gives the next offset
         intConLen = BitConverter.ToInt32(IntBytes, 0)
+        ' Content byte c lies at PntOffset + 4 + c, so the seeks below add 4 to each content
+        ' offset, and the tests for M compare intConLen * 2 bytes with the offset of the M range.
         'Now to read in the Shape Type (If it isn't a Null Shape)
         ShapeFile.Read(IntBytes, 0, 4)
         ' The shape type is stored little-endian, so unlike the record offset and content length
@@ -179,8 +181,8 @@ Partial Public Class ShapeFiles
                             Call CheckRecordCounts(nrmParts, intLoop, intConLen, PntOffset)
                         Case eShapeType.shpMultiPointM
                             'Extract the 2 M values .... get the file seek to the right place
-                            If intConLen > (40 + (intLoop * 16)) Then
-                                ShapeFile.Seek(PntOffset + 40 + (intLoop * 16), SeekOrigin.Begin)
+                            If intConLen * 2 > (40 + (intLoop * 16)) Then
+                                ShapeFile.Seek(PntOffset + 44 + (intLoop * 16), SeekOrigin.Begin)
                                 ShapeFile.Read(DblBytes, 0, 8)
                                 mvarShapeMMin = BitConverter.ToDouble(DblBytes, 0)
                                 ShapeFile.Read(DblBytes, 0, 8)
@@ -195,8 +197,8 @@ Partial Public Class ShapeFiles
                             intLoop = BitConverter.ToInt32(IntBytes, 0)
                             Call CheckRecordCounts(nrmParts, intLoop, intConLen, PntOffset)
                             'Extract the 2 M values
-                            If intConLen > (44 + (4 * nrmParts) + (intLoop * 16)) Then
-                                ShapeFile.Seek(PntOffset + 44 + (4 * nrmParts) + (intLoop * 16), _
+                            If intConLen * 2 > (44 + (4 * nrmParts) + (intLoop * 16)) Then
+                                ShapeFile.Seek(PntOffset + 48 + (4 * nrmParts) + (intLoop * 16), _
                                 SeekOrigin.Begin)
                                 ShapeFile.Read(DblBytes, 0, 8)
                                 mvarShapeMMin = BitConverter.ToDouble(DblBytes, 0)
@@ -207,12 +209,12 @@ Partial Public Class ShapeFiles
                             End If
                         Case eShapeType.shpMultiPointZ
                             'Jump straight to the mZmin & Zmax values.....
-                            ShapeFile.Seek(PntOffset + 36, SeekOrigin.Begin)
+                            ShapeFile.Seek(PntOffset + 40, SeekOrigin.Begin)
                             ShapeFile.Read(IntBytes, 0, 4)
                             intLoop = BitConverter.ToInt32(IntBytes, 0)
                             Call CheckRecordCounts(0, intLoop, intConLen, PntOffset)
                             'Read the latest double into mvarShapeZMin
-                            ShapeFile.Seek(PntOffset + 40 + (16 * intLoop), SeekOrigin.Begin)
+                            ShapeFile.Seek(PntOffset + 44 + (16 * intLoop), SeekOrigin.Begin)
                             ShapeFile.Read(DblBytes, 0, 8)
                             mvarShapeZMin = BitConverter.ToDouble(DblBytes, 0)
                             ShapeFile.Read(DblBytes, 0, 8)
@@ -220,7 +222,7 @@ Partial Public Class ShapeFiles
                             .zMin = mvarShapeZMin
                             .zMax = mvarShapeZMax
                             'There must also be an M value ...
-                            If intConLen > (60 + 24 * intLoop) Then
+                            If intConLen * 2 > (56 + 24 * intLoop) Then
                                 'Grab the next 2 doubles for the M
                                 ShapeFile.Seek(PntOffset + 60 + (24 * intLoop), SeekOrigin.Begin)
                                 ShapeFile.Read(DblBytes, 0, 8)
@@ -237,7 +239,7 @@ Partial Public Class ShapeFiles
                             intLoop = BitConverter.ToInt32(IntBytes, 0)
                             Call CheckRecordCounts(nrmParts, intLoop, intConLen, PntOffset)
                             'Jump straight to the mZmin & Zmax values.....
-                            ShapeFile.Seek(PntOffset + 44 + (4 * nrmParts) + (16 * intLoop), SeekOrigin.Begin)
+                            ShapeFile.Seek(PntOffset + 48 + (4 * nrmParts) + (16 * intLoop), SeekOrigin.Begin)
                             ShapeFile.Read(DblBytes, 0, 8)
                             mvarShapeZMin = BitConverter.ToDouble(DblBytes, 0)
                             ShapeFile.Read(DblBytes, 0, 8)
@@ -245,9 +247,9 @@ Partial Public Class ShapeFiles
                             .zMin = mvarShapeZMin
                             .zMax = mvarShapeZMax
                             'There must also be an M value ...
-                            If intConLen > (60 + (24 * intLoop) + (4 * nrmParts)) Then
+                            If intConLen * 2 > (60 + (24 * intLoop) + (4 * nrmParts)) Then
                                 'Grab the next 2 doubles for the M
-                                ShapeFile.Seek(PntOffset + 60 + (24 * intLoop) + (4 * nrmParts), SeekOrigin.Begin)
+                                ShapeFile.Seek(PntOffset + 64 + (24 * intLoop) + (4 * nrmParts), SeekOrigin.Begin)
                                 ShapeFile.Read(DblBytes, 0, 8)
                                 mvarShapeMMin = BitConverter.ToDouble(DblBytes, 0)
                                 ShapeFile.Read(DblBytes, 0, 8)
@@ -261,7 +263,7 @@ Partial Public Class ShapeFiles
                             intLoop = BitConverter.ToInt32(IntBytes, 0)
                             Call CheckRecordCounts(nrmParts, intLoop, intConLen, PntOffset)
                             'Jump straight to the mZmin & Zmax values.....
-                            ShapeFile.Seek(PntOffset + 44 + (8 * nrmParts) + (16 * intLoop), SeekOrigin.Begin)
+                            ShapeFile.Seek(PntOffset + 48 + (8 * nrmParts) + (16 * intLoop), SeekOrigin.Begin)
                             ShapeFile.Read(DblBytes, 0, 8)
                             mvarShapeZMin = BitConverter.ToDouble(DblBytes, 0)
                             ShapeFile.Read(DblBytes, 0, 8)
@@ -269,9 +271,9 @@ Partial Public Class ShapeFiles
                             .zMin = mvarShapeZMin
                             .zMax = mvarShapeZMax
                             'There must also be an M value ...
-                            If intConLen > (56 + (24 * intLoop) + (8 * nrmParts)) Then
+                            If intConLen * 2 > (60 + (24 * intLoop) + (8 * nrmParts)) Then
                                 'Grab the next 2 doubles for the M
-                                ShapeFile.Seek(PntOffset + 56 + (24 * intLoop) + (8 * nrmParts), SeekOrigin.Begin)
+                                ShapeFile.Seek(PntOffset + 64 + (24 * intLoop) + (8 * nrmParts), SeekOrigin.Begin)
                                 ShapeFile.Read(DblBytes, 0, 8)
                                 mvarShapeMMin = BitConverter.ToDouble(DblBytes, 0)
                                 ShapeFile.Read(DblBytes, 0, 8)

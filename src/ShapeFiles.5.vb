@@ -36,6 +36,7 @@ Partial Public Class ShapeFiles
         Dim wnTotal As Short = 0
         Dim wswork_1 As String = Nothing
         Dim wsFind As String = Nothing
+        Dim wnFindAt As Integer = 0
         Dim bfound As Boolean = False
         Dim wstest As String = Nothing
         Dim wstestPC As String = Nothing
@@ -81,9 +82,17 @@ Partial Public Class ShapeFiles
         End If
 
 
-        ' The field name is everything left of the operator's first occurrence, trimmed, so "[Land
-        ' Use] = 'Park'" gives "[Land Use]".
-        wsfield = Trim(Left$(vString, CInt(InStr(vString, wsFind)) - 1)) 'Take remaining string
+        ' A keyword is found with the spaces around it, as it was detected, so the IN of "MINING IN
+        ' (1, 2)" is the operator and not the letters inside the field name.
+        If wsFind Like "[A-Z]*" Then
+            wnFindAt = InStr(vString & " ", " " & wsFind & " ") + 1
+        Else
+            wnFindAt = InStr(vString, wsFind)
+        End If
+
+        ' The field name is everything left of the operator, trimmed, so "[Land Use] = 'Park'"
+        ' gives "[Land Use]".
+        wsfield = Trim(Left$(vString, wnFindAt - 1)) 'Take remaining string
         'wsfield is the remaining string upto the instructions wsfind
 
         'Enforce square brackets as field delimiters to accommodate for Spaces in Names
@@ -120,7 +129,7 @@ Partial Public Class ShapeFiles
             Case 10
 
                 'Seperate off the string part
-                wbfield = Trim(Right(vString, Len(vString) - (InStr(vString, wsFind) + (Len(wsFind) - 1))))
+                wbfield = Trim(Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1))))
 
                 'Enforce apostrophe as text field delimters to accommodate for embedded blanks
                 If (Left(CStr(wbfield), 1) = "'" Or Left(CStr(wbfield), 1) = Chr(34)) Then
@@ -138,9 +147,9 @@ Partial Public Class ShapeFiles
                 If (wsFind <> "IN") And (wsFind <> "LIKE") And (wsFind <> "NOT IN") And (wsFind <> "NOT LIKE") Then 'Seperate off the number part
                     ' The filter value is the text after the operator. In "AREA >= 12.5", InStr
                     ' finds ">=" at 6, so Right takes 12 - (6 + 1) = 5 characters, " 12.5".
-                    wbfield = Val(Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (InStr(vString, wsFind) + (Len(wsFind) - 1)))))
+                    wbfield = Val(Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1)))))
                 Else
-                    wbfield = Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (InStr(vString, wsFind) + (Len(wsFind) - 1))))
+                    wbfield = Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1))))
                 End If
 
 
@@ -170,7 +179,7 @@ Partial Public Class ShapeFiles
 
                 ' The match is case-insensitive. TRUE, T, YES and Y set True. Any other text,
                 ' including FALSE, sets False.
-                Select Case UCase(Microsoft.VisualBasic.Trim(Microsoft.VisualBasic.Right(vString, Microsoft.VisualBasic.Len(vString) - (InStr(vString, wsFind) + (Microsoft.VisualBasic.Len(wsFind) - 1)))))
+                Select Case UCase(Microsoft.VisualBasic.Trim(Microsoft.VisualBasic.Right(vString, Microsoft.VisualBasic.Len(vString) - (wnFindAt + (Microsoft.VisualBasic.Len(wsFind) - 1)))))
 
                     Case "TRUE"
                         wbfield = True
@@ -184,8 +193,9 @@ Partial Public Class ShapeFiles
                         wbfield = False
                 End Select
 
-                ' The stored flag is looked up inside "YyTt", so a single Y, y, T or t reads True.
-                If InStr("YyTt", wsWord) > 0 Then
+                ' The stored flag is looked up inside "YyTt", so a single Y, y, T or t reads True,
+                ' and a blank flag reads False.
+                If wsWord <> Nothing AndAlso InStr("YyTt", wsWord) > 0 Then
                     wbvalue = True
                 Else
                     wbvalue = False
@@ -196,7 +206,7 @@ Partial Public Class ShapeFiles
 
                 ' The filter date is parsed by CDate from the text after the operator, so the
                 ' forms it accepts follow the current culture.
-                wbfield = CDate(Microsoft.VisualBasic.Trim(Microsoft.VisualBasic.Right(vString, Microsoft.VisualBasic.Len(vString) - (InStr(vString, wsFind) + (Microsoft.VisualBasic.Len(wsFind) - 1)))))
+                wbfield = CDate(Microsoft.VisualBasic.Trim(Microsoft.VisualBasic.Right(vString, Microsoft.VisualBasic.Len(vString) - (wnFindAt + (Microsoft.VisualBasic.Len(wsFind) - 1)))))
 
                 If wsWord <> Nothing Then
 
@@ -247,12 +257,12 @@ Partial Public Class ShapeFiles
                 End If
 
             ' This case also reads exponent notation. The mantissa gets the same delimiter
-            ' handling as above and is multiplied by 10 to the exponent when the exponent is
-            ' positive. With "," as the delimiter, "1,5E3" gives 1.5 × 10^3 = 1500.
+            ' handling as above and is multiplied by 10 to the exponent. With "," as the
+            ' delimiter, "1,5E3" gives 1.5 × 10^3 = 1500, and "1,5E-3" gives 0.0015.
             Case 20
 
                 'Seperate off the number part
-                wbfield = Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (InStr(vString, wsFind) + (Len(wsFind) - 1))))
+                wbfield = Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1))))
 
                 If wsWord <> Nothing Then
 
@@ -266,7 +276,7 @@ Partial Public Class ShapeFiles
                         Else
                             wbfield = Val(wbfield)
                         End If
-                        If wnworksE > 0 Then wbfield = wbfield * 10 ^ wnworksE
+                        If wnworksE <> 0 Then wbfield = wbfield * 10 ^ wnworksE
                     Else
                         If InStr(wbfield, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wbfield, 1) = "-", -1, 1) _
@@ -287,7 +297,7 @@ Partial Public Class ShapeFiles
                         Else
                             wbvalue = Val(wsWord)
                         End If
-                        If wnworksE > 0 Then wbvalue = CDbl(wsWord) * 10 ^ wnworksE
+                        If wnworksE <> 0 Then wbvalue = wbvalue * 10 ^ wnworksE
                     Else
                         If InStr(wsWord, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _

@@ -143,7 +143,7 @@ Partial Public Class ShapeFiles
                 Buffer.BlockCopy(FNAME, 0, FLD, p + 1, FNAME.Length)
             Else
                 Buffer.BlockCopy(FNAME, 0, FLD, p + 1, 11)
-                Buffer.BlockCopy(FNAME, 11, FLD, p + 12, 4)
+                Buffer.BlockCopy(FNAME, 11, FLD, p + 12, Math.Min(4, FNAME.Length - 11))
             End If
 
             Select Case F.FieldType
@@ -207,7 +207,7 @@ Partial Public Class ShapeFiles
             Buffer.BlockCopy(TMP, 0, L, 4, 4)
             TMP = BitConverter.GetBytes(1)
             Array.Reverse(TMP)
-            IndexFile.Write(TMP, 0, 4)
+            Buffer.BlockCopy(TMP, 0, L, 0, 4)
             ' Shape type 0 is a null shape and is stored little-endian.
             TMP = BitConverter.GetBytes(0)
             Buffer.BlockCopy(TMP, 0, L, 8, 4)
@@ -216,13 +216,13 @@ Partial Public Class ShapeFiles
             ShapeFile.Write(L, 0, 12)
 
             ' The file length at byte 24 is counted in 16-bit words: 56 words is 112 bytes, which
-            ' is the 100-byte header plus 12.
+            ' is the 100-byte header plus 12, and the index's 54 words add its 8-byte entry.
             TMP = BitConverter.GetBytes(56)
             Array.Reverse(TMP)
             ShapeFile.Seek(24, SeekOrigin.Begin)
             IndexFile.Seek(24, SeekOrigin.Begin)
             ShapeFile.Write(TMP, 0, 4)
-            IndexFile.Write(TMP, 0, 4)
+            IndexFile.Write(BigEndianBytes(54), 0, 4)
 
         Else
             ' 50 words is 100 bytes, which is just the header.

@@ -8,7 +8,7 @@ Public Class CreateTests
             Shape.ShapeFields.Add("CODE", ShapeFields.eSFFieldType.SFCNumber, 9, 0)
             Shape.ShapeFields.Add("AREA", ShapeFields.eSFFieldType.SFCDoubleFloat, 12, 3)
             Shape.ShapeFields.Add("FLAG", ShapeFields.eSFFieldType.sfBoolean, 1, 0)
-            Shape.ShapeFields.Add("WHEN", ShapeFields.eSFFieldType.SFCDateTime, 8, 0)
+            Shape.ShapeFields.Add("WHEN_CHANGED", ShapeFields.eSFFieldType.SFCDateTime, 8, 0)
             Shape.AppendFieldDefs()
             Assert.Equal(0, Shape.RecordCount)
         End Using
@@ -22,10 +22,10 @@ Public Class CreateTests
         Assert.Equal(3, Dbf(0))
         Assert.Equal(32 * 6 + 1, BitConverter.ToInt16(Dbf, 8))
         Assert.Equal(1 + 10 + 9 + 12 + 1 + 8, BitConverter.ToInt16(Dbf, 10))
-        Dim Expected = {("NAME", "C", 10, 0), ("CODE", "N", 9, 0), ("AREA", "F", 12, 3), ("FLAG", "L", 1, 0), ("WHEN", "D", 8, 0)}
+        Dim Expected = {("NAME", "C", 10, 0), ("CODE", "N", 9, 0), ("AREA", "F", 12, 3), ("FLAG", "L", 1, 0), ("WHEN_CHANGE", "D", 8, 0)}
         For i As Integer = 0 To 4
             Dim p As Integer = 32 + 32 * i
-            Assert.Equal(Expected(i).Item1 & New String(Chr(0), 7), Text.Encoding.ASCII.GetString(Dbf, p, 11))
+            Assert.Equal(Left(Expected(i).Item1 & New String(Chr(0), 7), 11), Text.Encoding.ASCII.GetString(Dbf, p, 11))
             Assert.Equal(Expected(i).Item2, Chr(Dbf(p + 11)))
             Assert.Equal(Expected(i).Item3, Dbf(p + 16))
             Assert.Equal(Expected(i).Item4, Dbf(p + 17))
@@ -34,13 +34,13 @@ Public Class CreateTests
 
         For Each Extension As String In {"shp", "shx"}
             Dim Data() As Byte = File.ReadAllBytes(Path.ChangeExtension(ShapeFileName, Extension))
-            Assert.Equal(112, Data.Length)
+            Assert.Equal(If(Extension = "shp", 112, 108), Data.Length)
             Assert.Equal(9994, BigEndian(Data, 0))
-            Assert.Equal(56, BigEndian(Data, 24))
+            Assert.Equal(Data.Length \ 2, BigEndian(Data, 24))
             Assert.Equal(eShapeType.shpPolygon, CType(BitConverter.ToInt32(Data, 32), eShapeType))
         Next
         Dim Shp() As Byte = File.ReadAllBytes(ShapeFileName)
-        Assert.Equal(2, BigEndian(Shp, 104))
+        Assert.Equal({1, 2}, {BigEndian(Shp, 100), BigEndian(Shp, 104)})
         Assert.Equal(0, BitConverter.ToInt32(Shp, 108))
         Dim Shx() As Byte = File.ReadAllBytes(Path.ChangeExtension(ShapeFileName, "shx"))
         Assert.Equal(50, BigEndian(Shx, 100))

@@ -46,17 +46,22 @@ Public Class PackTests
         Assert.Equal(70.0, BitConverter.ToDouble(Shx, 52))
     End Sub
 
-    <Fact>
-    Sub PackWithNothingToDropKeepsTheRecords()
-        Dim ShapeFileName As String = CopyOf("points")
+    <Theory>
+    <InlineData("points")>
+    <InlineData("linesz")>
+    <InlineData("multipoints")>
+    <InlineData("solids")>
+    Sub PackWithNothingToDropKeepsTheRecords(ByVal Name As String)
+        Dim ShapeFileName As String = CopyOf(Name)
         Dim Before As New List(Of Byte())
         For Each Extension As String In {"shp", "shx", "dbf"}
             Before.Add(File.ReadAllBytes(Path.ChangeExtension(ShapeFileName, Extension)))
         Next
         Using Shape As New ShapeFiles
             Shape.OpenShape(ShapeFileName)
+            Dim Count As Integer = Shape.RecordCount
             Shape.Pack()
-            Assert.Equal(3, Shape.RecordCount)
+            Assert.Equal(Count, Shape.RecordCount)
         End Using
         For Each Extension As String In {"shp", "shx", "dbf"}
             Assert.Equal(Before(0), File.ReadAllBytes(Path.ChangeExtension(ShapeFileName, Extension)))

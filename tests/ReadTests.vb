@@ -84,6 +84,7 @@ Public Class FindTests
     <InlineData("polygons", 5.0, 5.0, 1)>
     <InlineData("polygons", 0.0, 5.0, 1)>
     <InlineData("polygons", 65.0, 5.0, 4)>
+    <InlineData("polygons", 22.0, 5.0, 2)>
     <InlineData("lines", 5.0, 0.0, 1)>
     <InlineData("lines", 5.0, 50.0, 2)>
     <InlineData("lines", 5.0, 25.0, 3)>
@@ -98,6 +99,7 @@ Public Class FindTests
 
     <Theory>
     <InlineData("polygons", 15.0, 5.0)>
+    <InlineData("polygons", 25.0, 5.0)>
     <InlineData("lines", 5.0, 10.0)>
     Sub FindbyXYAwayFromEveryShapeIsNoMatch(ByVal Name As String, ByVal X As Double, ByVal Y As Double)
         Dim Shape As New ShapeFiles

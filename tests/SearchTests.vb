@@ -9,11 +9,11 @@ Public Class SearchTests
             Shape.OpenShape(ShapeFileName, 1, eShapeType.shpPoint)
             Shape.ShapeFields.Add("FLAG", ShapeFields.eSFFieldType.sfBoolean, 1, 0)
             Shape.ShapeFields.Add("SIZE", ShapeFields.eSFFieldType.SFCDoubleFloat, 8, 3)
-            Shape.ShapeFields.Add("COUNT", ShapeFields.eSFFieldType.SFCNumber, 3, 0)
+            Shape.ShapeFields.Add("POINTS", ShapeFields.eSFFieldType.SFCNumber, 3, 0)
             Shape.AppendFieldDefs()
         End Using
         Using Dbf As New FileStream(Path.ChangeExtension(ShapeFileName, "dbf"), FileMode.Append)
-            Dim Rows() As Byte = Text.Encoding.ASCII.GetBytes(" F   0.250  1" & " T" & Space(11) & " Y  -3.000  3" & Chr(26))
+            Dim Rows() As Byte = Text.Encoding.ASCII.GetBytes(" F2.50E-01  1" & Space(13) & " Y-3.0E+01  3" & Chr(26))
             Dbf.Write(Rows, 0, Rows.Length)
         End Using
         Using Dbf As New FileStream(Path.ChangeExtension(ShapeFileName, "dbf"), FileMode.Open)
@@ -42,17 +42,33 @@ Public Class SearchTests
     <InlineData("polygons", "AREA < 0", 2)>
     <InlineData("polygons", "WHEN > 2021/01/01", 3)>
     <InlineData("polygons", "NAME = 'z'", 0)>
-    <InlineData("flags", "FLAG = TRUE", 2)>
+    <InlineData("flags", "FLAG = TRUE", 3)>
     <InlineData("flags", "SIZE > 0.2", 1)>
+    <InlineData("flags", "SIZE < 1", 1)>
     <InlineData("flags", "SIZE < -1", 3)>
     <InlineData("flags", "SIZE IS NULL", 2)>
-    <InlineData("flags", "COUNT NOT IS NULL", 1)>
+    <InlineData("flags", "POINTS NOT IS NULL", 1)>
+    <InlineData("flags", "POINTS IN (3)", 3)>
     Sub FindFirstMovesToTheFirstRecordThatPasses(ByVal Name As String, ByVal SQL As String, ByVal Record As Integer)
         Dim Shape As New ShapeFiles
         Shape.OpenShape(If(Name = "flags", LogicalAndFloatSet(), CopyOf(Name)))
         Shape.FindFirst(SQL)
         Assert.Equal(Record = 0, Shape.NoMatch)
         If Record > 0 Then Assert.Equal(Record, Shape.CurrentRecord)
+    End Sub
+
+    <Fact>
+    Sub ExponentValuesDoNotDependOnTheCulture()
+        Dim Culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim Shape As New ShapeFiles
+            Shape.OpenShape(LogicalAndFloatSet())
+            Shape.FindFirst("SIZE = -30")
+            Assert.Equal(3, Shape.CurrentRecord)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>
