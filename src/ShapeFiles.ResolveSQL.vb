@@ -126,7 +126,7 @@ Partial Public Class ShapeFiles
 
             ' This case keeps both sides as text: the filter value with one pair of quotes
             ' removed, and the record text right-trimmed. The record value is never DBNull here.
-            Case 10
+            Case ArcShapeFileDLL.ShapeFields.eSFFieldType.SFCChar
 
                 'Seperate off the string part
                 wbfield = Trim(Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1))))
@@ -140,7 +140,7 @@ Partial Public Class ShapeFiles
 
                 wbvalue = RTrim(wsWord)
 
-            Case 19
+            Case ArcShapeFileDLL.ShapeFields.eSFFieldType.SFCNumber
 
                 ' IN and LIKE, and their NOT forms, keep the text so the list or pattern survives.
                 ' Val would stop at the opening parenthesis or wildcard and give 0.
@@ -175,7 +175,7 @@ Partial Public Class ShapeFiles
                     wbvalue = DBNull.Value
                 End If
 
-            Case 1
+            Case ArcShapeFileDLL.ShapeFields.eSFFieldType.sfBoolean
 
                 ' The match is case-insensitive. TRUE, T, YES and Y set True. Any other text,
                 ' including FALSE, sets False.
@@ -202,7 +202,7 @@ Partial Public Class ShapeFiles
                 End If
 
 
-            Case 8 'CONVERT WSDATE TO DDMMYY, REMOVE THE SEVERAL DATE FORMATS, ALL TO THE SAME NONE ONLY THE YEAR NEEDED
+            Case ArcShapeFileDLL.ShapeFields.eSFFieldType.SFCDateTime 'CONVERT WSDATE TO DDMMYY, REMOVE THE SEVERAL DATE FORMATS, ALL TO THE SAME NONE ONLY THE YEAR NEEDED
 
                 ' The filter date is parsed by CDate from the text after the operator, so the
                 ' forms it accepts follow the current culture.
@@ -259,7 +259,7 @@ Partial Public Class ShapeFiles
             ' This case also reads exponent notation. The mantissa gets the same delimiter
             ' handling as above and is multiplied by 10 to the exponent. With "," as the
             ' delimiter, "1,5E3" gives 1.5 × 10^3 = 1500, and "1,5E-3" gives 0.0015.
-            Case 20
+            Case ArcShapeFileDLL.ShapeFields.eSFFieldType.SFCDoubleFloat
 
                 'Seperate off the number part
                 wbfield = Trim(Microsoft.VisualBasic.Right(vString, Len(vString) - (wnFindAt + (Len(wsFind) - 1))))

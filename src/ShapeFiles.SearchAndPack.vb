@@ -325,7 +325,7 @@ Partial Public Class ShapeFiles
         Dim PointY As Double
         Dim ToleranceX As Double
         ' Starts at the largest Double, so the first distance is always smaller or equal.
-        Dim ShortestDistance As Double = 1.79769313486231E+308
+        Dim ShortestDistance As Double = Double.MaxValue
         Dim FoundShape As Integer
         Dim StartLng As Integer
         StartLng = StartRecord
@@ -769,7 +769,7 @@ Partial Public Class ShapeFiles
             ' A record is kept only when its shape type is not 0 and its dBASE row does not start
             ' with 42 ("*"), the deleted-row flag. The row is paired with the shape by position,
             ' so both files must hold rows in the same order.
-            If lngCheck = 0 Then
+            If lngCheck = eShapeType.shpNull Then
                 X = False
             Else
                 X = True

@@ -209,7 +209,7 @@ Partial Public Class ShapeFiles
             Array.Reverse(TMP)
             Buffer.BlockCopy(TMP, 0, L, 0, 4)
             ' Shape type 0 is a null shape and is stored little-endian.
-            TMP = BitConverter.GetBytes(0)
+            TMP = BitConverter.GetBytes(eShapeType.shpNull)
             Buffer.BlockCopy(TMP, 0, L, 8, 4)
 
             ShapeFile.Seek(100, SeekOrigin.Begin)
