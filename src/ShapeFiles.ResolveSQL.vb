@@ -119,7 +119,7 @@ Partial Public Class ShapeFiles
 
         ' Mid is 1-based, hence the +1, so the example above reads 8 characters from position 15.
         ' The slice is trimmed, so an all-blank field becomes an empty string.
-        wsWord = Trim(Mid(vData, wnfieldstart + 1, CInt(mvarShapeFields(wbCounter).FieldSize)))
+        wsWord = Trim(Mid(vData, wnfieldstart + 1, mvarShapeFields(wbCounter).FieldSize))
 
         'RESOLVE THE WSDATA STRING VALUE INTO A RUN TIME ARRAY VALUE.
         Select Case mvarShapeFields(wsfield).FieldType

@@ -57,7 +57,7 @@ Partial Public Class ShapeFiles
         Dim strOutput As String = CType(vData, String)
         length = length - Len(strOutput)
         If length > 0 Then
-            strOutput = New String(CType(" ", Char), length) & strOutput
+            strOutput = New String(" "c, length) & strOutput
         End If
         LPad = strOutput
     End Function
@@ -68,7 +68,7 @@ Partial Public Class ShapeFiles
     Private Function RPad(ByVal vData As Object, ByVal length As Short) As String
         RPad = Space(length)
         If Not IsDBNull(vData) Then
-            RPad = Left(vData & New String(CType(" ", Char), length), length)
+            RPad = Left(vData & New String(" "c, length), length)
         End If
     End Function
 
@@ -327,8 +327,6 @@ Partial Public Class ShapeFiles
         ' Starts at the largest Double, so the first distance is always smaller or equal.
         Dim ShortestDistance As Double = Double.MaxValue
         Dim FoundShape As Integer
-        Dim StartLng As Integer
-        StartLng = StartRecord
 
         Dim Ys As Double
         Dim Xs As Double
@@ -337,8 +335,8 @@ Partial Public Class ShapeFiles
         Dim Line1X2 As Double
         Dim Line1Y2 As Double
 
-        ' Record numbers are 1-based, and StartRecord is copied into an Integer.
-        For CurrentVertice = StartLng To mvarShapeCount
+        ' Record numbers are 1-based.
+        For CurrentVertice = StartRecord To mvarShapeCount
             ReadShapeMBR(CurrentVertice)
             Select Case mvarRecordShapeType
                 Case eShapeType.shpPoint, eShapeType.shpPointM, eShapeType.shpPointZ

@@ -87,7 +87,6 @@ Partial Public Class ShapeFiles
 
         Dim i As Short
         Dim F As ShapeField
-        Dim x As Short
         Dim L() As Byte = New Byte(0 To 1) {}
         Dim P As Short
         Dim FNAME As Byte()
@@ -187,13 +186,12 @@ Partial Public Class ShapeFiles
         FLD(dbfHeaderLength - 1) = 13
 
         DataFile.Seek(0, SeekOrigin.Begin)
-        DataFile.Write(FLD, 0, CInt(dbfHeaderLength))
+        DataFile.Write(FLD, 0, dbfHeaderLength)
 
         If mvarStartEmpty = False Then
-            ' x + 4 = 50 words is byte 100, where the first shape record starts.
-            x = 46
+            ' 50 words is byte 100, where the first shape record starts.
             IndexFile.Seek(100, SeekOrigin.Begin)
-            TMP = BitConverter.GetBytes(x + 4)
+            TMP = BitConverter.GetBytes(50)
             ' Shape and index headers are big-endian, but BitConverter is little-endian here, so
             ' the bytes are reversed.
             Array.Reverse(TMP)
