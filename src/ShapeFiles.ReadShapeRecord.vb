@@ -37,11 +37,11 @@ Partial Public Class ShapeFiles
         Dim MX1 As Double, MY1 As Double
         Dim Perim As Double
         Dim MPBounds As Double
-        Dim Direction As Double
+        Dim Crossings As Double
         Dim CrossprodArea As Double
         Dim CrosssumX As Double
         Dim CrosssumY As Double
-        Dim Area1 As Double
+        Dim Angle As Double
 
         ReDim IBuffer(3)
 
@@ -339,10 +339,10 @@ Partial Public Class ShapeFiles
                             HalfPartLine = HalfPartLine + Perim
                             If HalfPartLine > PartLine Then
 
-                                Area1 = GetVerticeAngle(X1, Y1, X2, Y2)
+                                Angle = GetVerticeAngle(X1, Y1, X2, Y2)
 
-                                .CentroidX = X1 + Cos(Area1) * (Perim - (HalfPartLine - PartLine))
-                                .CentroidY = Y1 + Sin(Area1) * (Perim - (HalfPartLine - PartLine))
+                                .CentroidX = X1 + Cos(Angle) * (Perim - (HalfPartLine - PartLine))
+                                .CentroidY = Y1 + Sin(Angle) * (Perim - (HalfPartLine - PartLine))
 
                                 Exit For
 
@@ -694,7 +694,7 @@ Partial Public Class ShapeFiles
 
                 mvarShapeArea = 0
                 For PartNumber = 1 To mvarNoOfParts
-                    Direction = 0
+                    Crossings = 0
                     With mvarParts(PartNumber)
                         If .IsHole Then
 
@@ -718,7 +718,7 @@ Partial Public Class ShapeFiles
                                           ((X2 <> X3) Or (Y2 <> Y3)) Then
                                             'test for crossovers
                                             If FindCrossover(X1, Y1, X2, Y2, X3, Y3, Nothing) Then
-                                                Direction = Direction + 1
+                                                Crossings = Crossings + 1
                                             End If
                                         End If
                                         X2 = X3
@@ -728,7 +728,7 @@ Partial Public Class ShapeFiles
                             End With
 
                             'update the shapes area
-                            If ((Direction Mod 2 = 0) Or (Direction = 0)) Then
+                            If ((Crossings Mod 2 = 0) Or (Crossings = 0)) Then
                                 If (.IsHole) Then
                                     mvarShapeArea = mvarShapeArea - .Area
                                 End If

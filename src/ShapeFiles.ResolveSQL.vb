@@ -31,10 +31,10 @@ Partial Public Class ShapeFiles
         Dim wbvalue As Object = DBNull.Value
         Dim wsWord As String = Nothing
         Dim wnfieldstart As Short = 0
-        Dim wnworksE As Short = 0
-        Dim wsData As String = Nothing
-        Dim wnTotal As Short = 0
-        Dim wswork_1 As String = Nothing
+        Dim wnExponent As Short = 0
+        Dim wsDay As String = Nothing
+        Dim wnMonth As Short = 0
+        Dim wsYear As String = Nothing
         Dim wsFind As String = Nothing
         Dim wnFindAt As Integer = 0
         Dim bfound As Boolean = False
@@ -121,7 +121,7 @@ Partial Public Class ShapeFiles
         ' The slice is trimmed, so an all-blank field becomes an empty string.
         wsWord = Trim(Mid(vData, wnfieldstart + 1, mvarShapeFields(wbCounter).FieldSize))
 
-        'RESOLVE THE WSDATA STRING VALUE INTO A RUN TIME ARRAY VALUE.
+        'RESOLVE THE WSWORD STRING VALUE INTO A RUN TIME ARRAY VALUE.
         Select Case mvarShapeFields(wsfield).FieldType
 
             ' This case keeps both sides as text: the filter value with one pair of quotes
@@ -221,32 +221,32 @@ Partial Public Class ShapeFiles
                     If mvarInternationalData = True Then   'International "ddmmyyyy'
                         ' International records are read by position as ddmmyyyy, all others as
                         ' yyyymmdd, with no separators expected.
-                        wsData = Microsoft.VisualBasic.Left(wsWord, 2) & " "
-                        wnTotal = Val(Microsoft.VisualBasic.Mid(wsWord, 3, 2))
-                        wswork_1 = Microsoft.VisualBasic.Right(wsWord, 4)
+                        wsDay = Microsoft.VisualBasic.Left(wsWord, 2) & " "
+                        wnMonth = Val(Microsoft.VisualBasic.Mid(wsWord, 3, 2))
+                        wsYear = Microsoft.VisualBasic.Right(wsWord, 4)
                     Else
-                        wsData = Microsoft.VisualBasic.Right(wsWord, 2) & " "
-                        wnTotal = Val(Microsoft.VisualBasic.Mid(wsWord, 5, 2))
-                        wswork_1 = Microsoft.VisualBasic.Left(wsWord, 4)
+                        wsDay = Microsoft.VisualBasic.Right(wsWord, 2) & " "
+                        wnMonth = Val(Microsoft.VisualBasic.Mid(wsWord, 5, 2))
+                        wsYear = Microsoft.VisualBasic.Left(wsWord, 4)
                     End If
 
                     ' The month is spelled out so CDate receives day, month name and year, for
                     ' example month 03 as "March", instead of digits whose day and month order
                     ' could be read either way.
-                    Select Case wnTotal
+                    Select Case wnMonth
 
-                        Case 1 : wsWord = wsData & "January " & wswork_1
-                        Case 2 : wsWord = wsData & "February " & wswork_1
-                        Case 3 : wsWord = wsData & "March " & wswork_1
-                        Case 4 : wsWord = wsData & "April " & wswork_1
-                        Case 5 : wsWord = wsData & "May " & wswork_1
-                        Case 6 : wsWord = wsData & "June " & wswork_1
-                        Case 7 : wsWord = wsData & "July " & wswork_1
-                        Case 8 : wsWord = wsData & "August " & wswork_1
-                        Case 9 : wsWord = wsData & "September " & wswork_1
-                        Case 10 : wsWord = wsData & "October " & wswork_1
-                        Case 11 : wsWord = wsData & "November " & wswork_1
-                        Case 12 : wsWord = wsData & "December " & wswork_1
+                        Case 1 : wsWord = wsDay & "January " & wsYear
+                        Case 2 : wsWord = wsDay & "February " & wsYear
+                        Case 3 : wsWord = wsDay & "March " & wsYear
+                        Case 4 : wsWord = wsDay & "April " & wsYear
+                        Case 5 : wsWord = wsDay & "May " & wsYear
+                        Case 6 : wsWord = wsDay & "June " & wsYear
+                        Case 7 : wsWord = wsDay & "July " & wsYear
+                        Case 8 : wsWord = wsDay & "August " & wsYear
+                        Case 9 : wsWord = wsDay & "September " & wsYear
+                        Case 10 : wsWord = wsDay & "October " & wsYear
+                        Case 11 : wsWord = wsDay & "November " & wsYear
+                        Case 12 : wsWord = wsDay & "December " & wsYear
 
                     End Select
 
@@ -267,7 +267,7 @@ Partial Public Class ShapeFiles
                 If wsWord <> Nothing Then
 
                     If InStr(UCase(wbfield), "E") > 0 Then 'AN EXPONENTIAL
-                        wnworksE = Val(Microsoft.VisualBasic.Right(wbfield, Microsoft.VisualBasic.Len(wbfield) - InStr(UCase(wbfield), "E")))
+                        wnExponent = Val(Microsoft.VisualBasic.Right(wbfield, Microsoft.VisualBasic.Len(wbfield) - InStr(UCase(wbfield), "E")))
                         wbfield = Microsoft.VisualBasic.Left(wbfield, InStr(UCase(wbfield), "E") - 1)
                         If InStr(wbfield, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wbfield, 1) = "-", -1, 1) _
@@ -276,7 +276,7 @@ Partial Public Class ShapeFiles
                         Else
                             wbfield = Val(wbfield)
                         End If
-                        If wnworksE <> 0 Then wbfield = wbfield * 10 ^ wnworksE
+                        If wnExponent <> 0 Then wbfield = wbfield * 10 ^ wnExponent
                     Else
                         If InStr(wbfield, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbfield = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wbfield, InStr(wbfield, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wbfield, 1) = "-", -1, 1) _
@@ -288,7 +288,7 @@ Partial Public Class ShapeFiles
                     End If
 
                     If InStr(UCase(wsWord), "E") > 0 Then 'AN EXPONENTIAL
-                        wnworksE = Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - (InStr(UCase(wsWord), "E"))))
+                        wnExponent = Val(Microsoft.VisualBasic.Right(wsWord, Microsoft.VisualBasic.Len(wsWord) - (InStr(UCase(wsWord), "E"))))
                         wsWord = Microsoft.VisualBasic.Left(wsWord, InStr(UCase(wsWord), "E") - 1)
                         If InStr(wsWord, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _
@@ -297,7 +297,7 @@ Partial Public Class ShapeFiles
                         Else
                             wbvalue = Val(wsWord)
                         End If
-                        If wnworksE <> 0 Then wbvalue = wbvalue * 10 ^ wnworksE
+                        If wnExponent <> 0 Then wbvalue = wbvalue * 10 ^ wnExponent
                     Else
                         If InStr(wsWord, mvardbfDelimiter) > 0 Then 'ENFORCE THE , . DELIMITER
                             wbvalue = Microsoft.VisualBasic.Val(Microsoft.VisualBasic.Left(wsWord, InStr(wsWord, mvardbfDelimiter) - 1)) + (IIf(Microsoft.VisualBasic.Left(wsWord, 1) = "-", -1, 1) _

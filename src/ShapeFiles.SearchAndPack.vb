@@ -135,7 +135,7 @@ Partial Public Class ShapeFiles
         Dim Back2 As Double
         Dim IntE As Double
         Dim IntN As Double
-        Dim X As Boolean
+        Dim Crosses As Boolean
         Orientation = 90
         Dim DeltaE As Double = VertE2 - VertE1
         Dim DeltaN As Double = VertN2 - VertN1
@@ -204,23 +204,23 @@ Partial Public Class ShapeFiles
                 IntN = VertN1 + (IntE - VertE1) * CoTan(Radians3)
             End If
 
-            X = False
+            Crosses = False
             ' With a Tolerance, a match means the computed point lies within that distance of the
             ' site. Without one, the crossing must lie east of the site and within the edge's Y
             ' range.
             If Not IsNothing(Tolerance) Then
-                If Math.Sqrt((SiteN - IntN) ^ 2 + (SiteE - IntE) ^ 2) <= Tolerance Then X = True
+                If Math.Sqrt((SiteN - IntN) ^ 2 + (SiteE - IntE) ^ 2) <= Tolerance Then Crosses = True
             Else
                 If IntE > SiteE Then
                     If VertN1 < VertN2 Then
-                        If IntN >= VertN1 AndAlso IntN <= VertN2 Then X = True
+                        If IntN >= VertN1 AndAlso IntN <= VertN2 Then Crosses = True
                     Else
-                        If IntN <= VertN1 AndAlso IntN >= VertN2 Then X = True
+                        If IntN <= VertN1 AndAlso IntN >= VertN2 Then Crosses = True
                     End If
                 End If
             End If
         End If
-        FindCrossover = X
+        FindCrossover = Crosses
     End Function
     ''' <summary>
     ''' Works on the first run of vertices that carry PartNo, so vertices must be grouped by part.
@@ -317,13 +317,13 @@ Partial Public Class ShapeFiles
     End Sub
     'Gets the next Shape that crosses a screen point (SreenX,ScreenY)
     Private Sub FindbyCoord(ByVal InX As Double, ByVal InY As Double, ByVal StartRecord As Long)
-        Dim CurrentVertice As Integer
+        Dim Record As Integer
         Dim j As Integer
         Dim Vertex As Integer
-        Dim VertexX2 As Double
+        Dim EdgeEnd As Double
         Dim PointX As Double
         Dim PointY As Double
-        Dim ToleranceX As Double
+        Dim CrossingX As Double
         ' Starts at the largest Double, so the first distance is always smaller or equal.
         Dim ShortestDistance As Double = Double.MaxValue
         Dim FoundShape As Integer
@@ -336,22 +336,22 @@ Partial Public Class ShapeFiles
         Dim Line1Y2 As Double
 
         ' Record numbers are 1-based.
-        For CurrentVertice = StartRecord To mvarShapeCount
-            ReadShapeMBR(CurrentVertice)
+        For Record = StartRecord To mvarShapeCount
+            ReadShapeMBR(Record)
             Select Case mvarRecordShapeType
                 Case eShapeType.shpPoint, eShapeType.shpPointM, eShapeType.shpPointZ
                     ' Point records are not filtered by the bounding box, so every point is a
                     ' candidate. With <= a later point at equal distance replaces an earlier one,
                     ' and the scan runs on to the last record.
                     If Math.Sqrt((InX - mvarShapeXMin) ^ 2 + (InY - mvarShapeYMin) ^ 2) <= ShortestDistance Then
-                        FoundShape = CurrentVertice
+                        FoundShape = Record
                         ShortestDistance = Math.Sqrt((InX - mvarShapeXMin) ^ 2 + (InY - mvarShapeYMin) ^ 2)
                     End If
                 Case eShapeType.shpMultiPoint, eShapeType.shpMultiPointM, eShapeType.shpMultiPointZ
                     If InX >= mvarShapeXMin AndAlso InX <= mvarShapeXMax AndAlso InY >= mvarShapeYMin AndAlso InY <= mvarShapeYMax Then
                         mvarVertices.Clear()
                         mvarParts.Clear()
-                        ReadShapeRecord(CurrentVertice)
+                        ReadShapeRecord(Record)
                         With mvarVertices
                             For j = 1 To .Count
                                 With .Item(j)
@@ -360,7 +360,7 @@ Partial Public Class ShapeFiles
                                     ' point are read.
                                     If Math.Sqrt((InX - .X_Cord) ^ 2 + (InY - .Y_Cord) ^ 2) < ShortestDistance Then
                                         ShortestDistance = Math.Sqrt((InX - .X_Cord) ^ 2 + (InY - .Y_Cord) ^ 2)
-                                        FoundShape = CurrentVertice
+                                        FoundShape = Record
                                     End If
                                 End With
                             Next j
@@ -371,7 +371,7 @@ Partial Public Class ShapeFiles
 
                         mvarVertices.Clear()
                         mvarParts.Clear()
-                        ReadShapeRecord(CurrentVertice)
+                        ReadShapeRecord(Record)
                         'Determining if point is in a polygon 
                         Dim InsidePoly As Integer = 0
                         With mvarParts
@@ -389,8 +389,8 @@ Partial Public Class ShapeFiles
                                         ' Begins: with Begins = 1 and Ends = 5 the edges end at
                                         ' vertices 2, 3, 4 and then 1. A part with Begins = Ends
                                         ' runs no steps, so the Mod never divides by zero.
-                                        VertexX2 = ((Vertex - .Begins) Mod (.Ends - .Begins)) + .Begins
-                                        With mvarVertices.Item(VertexX2)
+                                        EdgeEnd = ((Vertex - .Begins) Mod (.Ends - .Begins)) + .Begins
+                                        With mvarVertices.Item(EdgeEnd)
                                             Xs = .X_Cord
                                             Ys = .Y_Cord
                                             'Check if corner vertex lying on ray
@@ -398,7 +398,7 @@ Partial Public Class ShapeFiles
                                                 ' A point on an edge selects this record at once and
                                                 ' leaves the sub, so the hole test and the final
                                                 ' steps are not run.
-                                                MoveTo(CurrentVertice)
+                                                MoveTo(Record)
                                                 mvarNoMatch = False
                                                 Exit Sub
                                             End If
@@ -429,8 +429,8 @@ Partial Public Class ShapeFiles
                                                         ' InY, and a crossing counts when InX is not past
                                                         ' it. Example: edge (0,0)-(10,10) with InY = 4 gives
                                                         ' 4, so InX = 3 counts and InX = 5 does not.
-                                                        ToleranceX = (InY - PointY) * (Xs - PointX) / (Ys - PointY) + PointX
-                                                        If PointX = Xs Or InX <= ToleranceX Then
+                                                        CrossingX = (InY - PointY) * (Xs - PointX) / (Ys - PointY) + PointX
+                                                        If PointX = Xs Or InX <= CrossingX Then
                                                             InsidePoly = InsidePoly + 1
                                                         End If
                                                     End If
@@ -446,7 +446,7 @@ Partial Public Class ShapeFiles
                                         ' hole is counted by both rings. An odd count after the
                                         ' last part means the point is inside the polygon.
                                         If j = mvarParts.Count Then
-                                            FoundShape = CurrentVertice
+                                            FoundShape = Record
                                             Exit For
                                         End If
                                     End If
@@ -461,10 +461,10 @@ Partial Public Class ShapeFiles
                     If InX >= mvarShapeXMin AndAlso InX <= mvarShapeXMax AndAlso InY >= mvarShapeYMin AndAlso InY <= mvarShapeYMax Then
                         mvarVertices.Clear()
                         mvarParts.Clear()
-                        ReadShapeRecord(CurrentVertice)
+                        ReadShapeRecord(Record)
 
                         'START SEARCH
-                        VertexX2 = 0
+                        EdgeEnd = 0
                         With mvarParts
                             For j = 1 To .Count
                                 With .Item(j)
@@ -500,7 +500,7 @@ Partial Public Class ShapeFiles
                                                         Line1X2, Line1Y2, _
                                                         Xs, Ys, PointX, PointY) Then
                                                         'We have found the line
-                                                        FoundShape = CurrentVertice
+                                                        FoundShape = Record
                                                         Exit For
                                                     End If
                                                 End If
@@ -518,7 +518,7 @@ Partial Public Class ShapeFiles
                         If FoundShape > 0 Then Exit For
                     End If
             End Select
-        Next CurrentVertice
+        Next Record
         If FoundShape > 0 Then
             MoveTo(FoundShape)
             mvarNoMatch = False
@@ -675,19 +675,19 @@ Partial Public Class ShapeFiles
                                      ByRef Line2X1 As Double, ByRef Line2Y1 As Double, _
                                      ByRef Line2X2 As Double, ByRef Line2Y2 As Double) As Boolean
 
-        Dim dErtennerNX As Double
-        dErtennerNX = ((Line2Y2 - Line2Y1) * (Line1X2 - Line1X1)) - ((Line2X2 - Line2X1) * (Line1Y2 - Line1Y1))
+        Dim dDenominator As Double
+        dDenominator = ((Line2Y2 - Line2Y1) * (Line1X2 - Line1X1)) - ((Line2X2 - Line2X1) * (Line1Y2 - Line1Y1))
 
-        Dim dAzahler As Double
-        Dim dBzahler As Double
-        If dErtennerNX <> 0 Then
-            dAzahler = ((Line2X2 - Line2X1) * (Line1Y1 - Line2Y1)) - ((Line2Y2 - Line2Y1) * (Line1X1 - Line2X1))
-            dAzahler = dAzahler / dErtennerNX
-            dBzahler = ((Line1X2 - Line1X1) * (Line1Y1 - Line2Y1)) - ((Line1Y2 - Line1Y1) * (Line1X1 - Line2X1))
-            dBzahler = dBzahler / dErtennerNX
+        Dim dAlongLine1 As Double
+        Dim dAlongLine2 As Double
+        If dDenominator <> 0 Then
+            dAlongLine1 = ((Line2X2 - Line2X1) * (Line1Y1 - Line2Y1)) - ((Line2Y2 - Line2Y1) * (Line1X1 - Line2X1))
+            dAlongLine1 = dAlongLine1 / dDenominator
+            dAlongLine2 = ((Line1X2 - Line1X1) * (Line1Y1 - Line2Y1)) - ((Line1Y2 - Line1Y1) * (Line1X1 - Line2X1))
+            dAlongLine2 = dAlongLine2 / dDenominator
         End If
 
-        If dAzahler > 0 And dAzahler < 1 And dBzahler > 0 And dBzahler < 1 Then
+        If dAlongLine1 > 0 And dAlongLine1 < 1 And dAlongLine2 > 0 And dAlongLine2 < 1 Then
             TwoLineIntersect = True
         Else
             TwoLineIntersect = False
@@ -700,7 +700,7 @@ Partial Public Class ShapeFiles
         Dim ContentLength As Integer
         Dim dShapeCount As Integer
         Dim bytData(3) As Byte
-        Dim X As Boolean
+        Dim Keep As Boolean
         ' Sized from dbfRecordlength, which must already hold the row length before Pack is
         ' called.
         Dim bytDBaseInfo(dbfRecordlength - 1) As Byte
@@ -759,7 +759,7 @@ Partial Public Class ShapeFiles
             ContentLength = BitConverter.ToInt32(bytData, 0)
             ShapeFile.Seek(iOffset * 2 + 8, System.IO.SeekOrigin.Begin)
             ShapeFile.Read(bytData, 0, 4)
-            Dim lngCheck As Integer = BitConverter.ToInt32(bytData, 0)
+            Dim RecordType As Integer = BitConverter.ToInt32(bytData, 0)
             'Check if dBASE record should be deleted also!!!!!!!!!!
             dbfOffset = dbfHeaderLength + (dbfRecordlength * (Shx - 1))
             DataFile.Seek(dbfOffset, System.IO.SeekOrigin.Begin)
@@ -767,13 +767,13 @@ Partial Public Class ShapeFiles
             ' A record is kept only when its shape type is not 0 and its dBASE row does not start
             ' with 42 ("*"), the deleted-row flag. The row is paired with the shape by position,
             ' so both files must hold rows in the same order.
-            If lngCheck = eShapeType.shpNull Then
-                X = False
+            If RecordType = eShapeType.shpNull Then
+                Keep = False
             Else
-                X = True
-                If bytDBaseInfo(0) = 42 Then X = False
+                Keep = True
+                If bytDBaseInfo(0) = 42 Then Keep = False
             End If
-            If X Then
+            If Keep Then
                 dShapeCount = dShapeCount + 1
                 TempDataFile.Write(bytDBaseInfo, 0, dbfRecordlength)
                 'Read vertices from shape file
